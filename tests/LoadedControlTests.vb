@@ -20,14 +20,22 @@ Public Class LoadedControlTests
     End Sub
 
     <Fact>
-    Public Sub EventsAreRelayedToTheHost()
+    Public Sub EventsAreRelayedToTheHostAndItsChangesGoBackByRef()
         Using host = Loaded()
             Dim seen As String = Nothing
             AddHandler host.ControlRaisedEvent, Sub(ByRef name As String, ByRef data As String) seen = name & "|" & data
-            host.ExecuteMethod("RaiseCoreEvent", "Saved", "<doc/>")
+            Assert.Equal("<doc/>", host.ExecuteMethod("RaiseCoreEvent", "Saved", "<doc/>"))
             Assert.Equal("Saved|<doc/>", seen)
             Assert.Equal("Saved", host.BELMEVELEvent)
             Assert.Equal("<doc/>", host.BELMEVELEventData)
+
+            AddHandler host.ControlRaisedEvent, Sub(ByRef name As String, ByRef data As String)
+                                                    name = "Changed"
+                                                    data = "by host"
+                                                End Sub
+            Assert.Equal("by host", host.ExecuteMethod("RaiseCoreEvent", "Saved", "<doc/>"))
+            Assert.Equal("Changed", host.BELMEVELEvent)
+            Assert.Equal("by host", host.BELMEVELEventData)
         End Using
     End Sub
 
@@ -41,19 +49,6 @@ Public Class LoadedControlTests
                 Assert.Equal("<script/>", IO.File.ReadAllText(data.Substring(5)))
                 IO.File.Delete(data.Substring(5))
             Next
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub HostChangesGoBackByRef()
-        Using host = Loaded()
-            AddHandler host.ControlRaisedEvent, Sub(ByRef name As String, ByRef data As String)
-                                                    name = "Changed"
-                                                    data = "by host"
-                                                End Sub
-            Assert.Equal("by host", host.ExecuteMethod("RaiseCoreEvent", "Saved", "<doc/>"))
-            Assert.Equal("Changed", host.BELMEVELEvent)
-            Assert.Equal("by host", host.BELMEVELEventData)
         End Using
     End Sub
 
