@@ -7,7 +7,7 @@ Public Class CoreControl
     ''' <summary>Its own parameters give it a nested delegate type, the kind LoadControl wires.</summary>
     Public Event CoreEvent(ByRef EventName As String, ByRef EventData As String)
 
-    Public ReadOnly Editor As New TextBox
+    Private ReadOnly Editor As New TextBox
 
     Public Sub New()
         Controls.Add(Editor)
