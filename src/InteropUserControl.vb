@@ -187,7 +187,7 @@ Partial Public Class InteropUserControl
     <InteropFormMethod()> _
    Public Sub LoadControl(ByVal ControlPath As String, ByVal ControlNamespace As String)
 
-        ' Only a missing file throws to the caller; any later failure is swallowed by the catch
+        ' A missing file throws FileNotFoundException; any later failure is thrown on by the catch
         ' below.
         If Not IO.File.Exists(ControlPath) Then
             Throw New IO.FileNotFoundException
@@ -195,11 +195,10 @@ Partial Public Class InteropUserControl
 
         Try
             dllAssembly = Assembly.LoadFile(ControlPath)
-            ' The name must match the type's full name in exact case: CreateInstance ignores case
-            ' but GetType below does not.
+            ' Both CreateInstance and GetType below ignore the case of the type's full name.
             ctrl = dllAssembly.CreateInstance(ControlNamespace, True)
             dllControlNamespace = ControlNamespace
-            Dim ctrltype As Type = dllAssembly.GetType(ControlNamespace, False)
+            Dim ctrltype As Type = dllAssembly.GetType(ControlNamespace, False, True)
             Dim Evs = ctrltype.GetEvents
             For Each Event_Renamed As EventInfo In Evs
                 ' A "+" in the full name marks a nested delegate type, such as the handler type VB
@@ -226,7 +225,7 @@ Partial Public Class InteropUserControl
             MyBase.Controls.Add(ctrl)
 
         Catch ex As Exception
-            ex.Message.ToString()
+            Throw
 
         End Try
 
@@ -299,9 +298,8 @@ Partial Public Class InteropUserControl
         ' exist or the invalid-method exception follows.
         If MethodName = "UnLoadControl" Then
             Try
-                ctrl = dllAssembly.CreateInstance(dllControlNamespace, True)
                 dllControlNamespace = dllControlNamespace
-                Dim ctrltype As Type = dllAssembly.GetType(dllControlNamespace, False)
+                Dim ctrltype As Type = dllAssembly.GetType(dllControlNamespace, False, True)
                 Dim Evs = ctrltype.GetEvents
                 For Each Event_Renamed As EventInfo In Evs
                     If Event_Renamed.EventHandlerType.FullName.Contains("+") Then
@@ -309,7 +307,7 @@ Partial Public Class InteropUserControl
                         Dim theHandler As Reflection.MethodInfo = GetType(InteropUserControl).GetMethod("MainHandler", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
                         Dim RemoveHandler_Method As Reflection.MethodInfo = Event_Renamed.GetRemoveMethod
                         Dim args(0) As Object
-                        args(0) = d
+                        args(0) = [Delegate].CreateDelegate(theReturnType, Me, theHandler)
                         Dim theParams = args
                         RemoveHandler_Method.Invoke(ctrl, theParams)
                     End If
@@ -332,9 +330,9 @@ Partial Public Class InteropUserControl
 
         Try
             Dim ret As Object = myMethodInfo.Invoke(Sysproctrl, maxParams)
-            ' Failures here, including a Nothing result, come back as the exception message text
-            ' instead of being thrown.
-            returnString = ret.ToString
+            ' Failures here come back as the exception message text instead of being thrown; a
+            ' Nothing result, as from a Sub, leaves the result empty.
+            If ret IsNot Nothing Then returnString = ret.ToString
         Catch ex As Exception
             Dim err = ex.Message.ToString()
             Return err
@@ -379,14 +377,17 @@ Partial Public Class InteropUserControl
 
             For Each myMethodInfo As MethodInfo In methodInfos
 
-                omit = True
+                ' omit ends True, and the method is listed, only for two String parameters, the
+                ' arguments ExecuteMethod passes.
+                omit = False
                 myParamInfoArray = myMethodInfo.GetParameters()
 
                 If myParamInfoArray.Length = 2 Then
+                    omit = True
                     Dim myPInfo As ParameterInfo
                     For Each myPInfo In myParamInfoArray
-                        If myPInfo.ParameterType.Name.ToLower = "string" Then
-                            omit = True
+                        If myPInfo.ParameterType.Name.ToLower <> "string" Then
+                            omit = False
                         End If
                     Next
                 End If

@@ -13,6 +13,7 @@ Public Class LoadedControlTests
     Public Sub LoadControlAddsTheControlAsTheOneFilledChild()
         Using host As New InteropUserControl
             Assert.Throws(Of IO.FileNotFoundException)(Sub() host.LoadControl(CorePath & ".missing", CoreType))
+            Assert.ThrowsAny(Of Exception)(Sub() host.LoadControl(CorePath, CoreType & "Missing"))
             host.LoadControl(CorePath, CoreType)
             Assert.Equal(CoreType, host.Controls.Cast(Of Control).Single().GetType().FullName)
             Assert.Equal(DockStyle.Fill, host.Controls(0).Dock)
@@ -64,9 +65,13 @@ Public Class LoadedControlTests
     End Sub
 
     <Fact>
-    Public Sub UnLoadControlPathCallsTheControl()
+    Public Sub UnLoadControlPathCallsTheShownControlAndUnwiresIt()
         Using host = Loaded()
-            Assert.Equal("False", host.ExecuteMethod("UnLoadControl"))
+            Dim shown As Object = host.Controls(0)
+            shown.Controls(0).Text = "typed"
+            Assert.Equal("True", host.ExecuteMethod("UnLoadControl"))
+            shown.RaiseCoreEvent("Saved", "<doc/>")
+            Assert.Null(host.BELMEVELEvent)
         End Using
     End Sub
 
