@@ -200,22 +200,22 @@ Partial Public Class InteropUserControl
             dllControlNamespace = ControlNamespace
             Dim ctrltype As Type = dllAssembly.GetType(ControlNamespace, False, True)
             Dim Evs = ctrltype.GetEvents
-            For Each Event_Renamed As EventInfo In Evs
+            For Each controlEvent As EventInfo In Evs
                 ' A "+" in the full name marks a nested delegate type, such as the handler type VB
                 ' declares for an Event with its own parameters; framework events using plain
                 ' EventHandler are skipped.
-                If Event_Renamed.EventHandlerType.FullName.Contains("+") Then
-                    Dim theReturnType As Type = Event_Renamed.EventHandlerType
+                If controlEvent.EventHandlerType.FullName.Contains("+") Then
+                    Dim handlerType As Type = controlEvent.EventHandlerType
                     Dim theHandler As Reflection.MethodInfo = GetType(InteropUserControl).GetMethod("MainHandler", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
                     ' MainHandler must match each such delegate's signature, two ByRef Strings;
                     ' otherwise CreateDelegate throws and the catch ends loading before the
                     ' control is added. d keeps only the last delegate created.
-                    d = [Delegate].CreateDelegate(theReturnType, Me, theHandler)
-                    Dim AddHandler_Method As Reflection.MethodInfo = Event_Renamed.GetAddMethod
+                    d = [Delegate].CreateDelegate(handlerType, Me, theHandler)
+                    Dim addMethod As Reflection.MethodInfo = controlEvent.GetAddMethod
                     Dim args(0) As Object
                     args(0) = d
                     Dim theParams = args
-                    AddHandler_Method.Invoke(ctrl, theParams)
+                    addMethod.Invoke(ctrl, theParams)
                 End If
             Next
 
@@ -301,15 +301,15 @@ Partial Public Class InteropUserControl
                 dllControlNamespace = dllControlNamespace
                 Dim ctrltype As Type = dllAssembly.GetType(dllControlNamespace, False, True)
                 Dim Evs = ctrltype.GetEvents
-                For Each Event_Renamed As EventInfo In Evs
-                    If Event_Renamed.EventHandlerType.FullName.Contains("+") Then
-                        Dim theReturnType As Type = Event_Renamed.EventHandlerType
+                For Each controlEvent As EventInfo In Evs
+                    If controlEvent.EventHandlerType.FullName.Contains("+") Then
+                        Dim handlerType As Type = controlEvent.EventHandlerType
                         Dim theHandler As Reflection.MethodInfo = GetType(InteropUserControl).GetMethod("MainHandler", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                        Dim RemoveHandler_Method As Reflection.MethodInfo = Event_Renamed.GetRemoveMethod
+                        Dim removeMethod As Reflection.MethodInfo = controlEvent.GetRemoveMethod
                         Dim args(0) As Object
-                        args(0) = [Delegate].CreateDelegate(theReturnType, Me, theHandler)
+                        args(0) = [Delegate].CreateDelegate(handlerType, Me, theHandler)
                         Dim theParams = args
-                        RemoveHandler_Method.Invoke(ctrl, theParams)
+                        removeMethod.Invoke(ctrl, theParams)
                     End If
                 Next
 
@@ -372,27 +372,27 @@ Partial Public Class InteropUserControl
         Try
 
             Dim methodInfos As MethodInfo() = _Type.GetMethods(BindingFlags.DeclaredOnly Or BindingFlags.Instance Or BindingFlags.Public)
-            Dim omit As Object
+            Dim takesTwoStrings As Boolean
             Dim myParamInfoArray As ParameterInfo()
 
             For Each myMethodInfo As MethodInfo In methodInfos
 
-                ' omit ends True, and the method is listed, only for two String parameters, the
-                ' arguments ExecuteMethod passes.
-                omit = False
+                ' Only methods taking two String parameters, the arguments ExecuteMethod passes,
+                ' are listed.
+                takesTwoStrings = False
                 myParamInfoArray = myMethodInfo.GetParameters()
 
                 If myParamInfoArray.Length = 2 Then
-                    omit = True
+                    takesTwoStrings = True
                     Dim myPInfo As ParameterInfo
                     For Each myPInfo In myParamInfoArray
                         If myPInfo.ParameterType.Name.ToLower <> "string" Then
-                            omit = False
+                            takesTwoStrings = False
                         End If
                     Next
                 End If
 
-                If omit = True Then
+                If takesTwoStrings Then
 
                     ' Property and event accessors are excluded by their name prefixes.
                     If myMethodInfo.Name.ToLower.StartsWith("add_") Or _
