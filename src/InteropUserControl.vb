@@ -199,8 +199,7 @@ Partial Public Class InteropUserControl
             ctrl = dllAssembly.CreateInstance(ControlNamespace, True)
             dllControlNamespace = ControlNamespace
             Dim ctrltype As Type = dllAssembly.GetType(ControlNamespace, False, True)
-            Dim Evs = ctrltype.GetEvents
-            For Each controlEvent As EventInfo In Evs
+            For Each controlEvent As EventInfo In ctrltype.GetEvents
                 ' A "+" in the full name marks a nested delegate type, such as the handler type VB
                 ' declares for an Event with its own parameters; framework events using plain
                 ' EventHandler are skipped.
@@ -214,8 +213,7 @@ Partial Public Class InteropUserControl
                     Dim addMethod As Reflection.MethodInfo = controlEvent.GetAddMethod
                     Dim args(0) As Object
                     args(0) = d
-                    Dim theParams = args
-                    addMethod.Invoke(ctrl, theParams)
+                    addMethod.Invoke(ctrl, args)
                 End If
             Next
 
@@ -265,8 +263,6 @@ Partial Public Class InteropUserControl
                             Optional ByVal ParamString1 As String = "", _
                             Optional ByVal ParamString2 As String = "") As String
 
-        Dim retObj As Object
-        Dim Sysproctrl As Object
         Dim myMethodInfo As MethodInfo
         Dim maxParams As Object()
         Dim _type As Type
@@ -298,18 +294,15 @@ Partial Public Class InteropUserControl
         ' exist or the invalid-method exception follows.
         If MethodName = "UnLoadControl" Then
             Try
-                dllControlNamespace = dllControlNamespace
                 Dim ctrltype As Type = dllAssembly.GetType(dllControlNamespace, False, True)
-                Dim Evs = ctrltype.GetEvents
-                For Each controlEvent As EventInfo In Evs
+                For Each controlEvent As EventInfo In ctrltype.GetEvents
                     If controlEvent.EventHandlerType.FullName.Contains("+") Then
                         Dim handlerType As Type = controlEvent.EventHandlerType
                         Dim theHandler As Reflection.MethodInfo = GetType(InteropUserControl).GetMethod("MainHandler", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
                         Dim removeMethod As Reflection.MethodInfo = controlEvent.GetRemoveMethod
                         Dim args(0) As Object
                         args(0) = [Delegate].CreateDelegate(handlerType, Me, theHandler)
-                        Dim theParams = args
-                        removeMethod.Invoke(ctrl, theParams)
+                        removeMethod.Invoke(ctrl, args)
                     End If
                 Next
 
@@ -323,19 +316,17 @@ Partial Public Class InteropUserControl
         End If
 
 
-        Sysproctrl = ctrl
         ' Each target method always receives exactly two arguments; ExecuteMethod("Save") passes
         ' "" and "".
         maxParams = New Object() {ParamString1, ParamString2}
 
         Try
-            Dim ret As Object = myMethodInfo.Invoke(Sysproctrl, maxParams)
+            Dim ret As Object = myMethodInfo.Invoke(ctrl, maxParams)
             ' Failures here come back as the exception message text instead of being thrown; a
             ' Nothing result, as from a Sub, leaves the result empty.
             If ret IsNot Nothing Then returnString = ret.ToString
         Catch ex As Exception
-            Dim err = ex.Message.ToString()
-            Return err
+            Return ex.Message
         End Try
 
         Return returnString
