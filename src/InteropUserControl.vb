@@ -102,7 +102,7 @@ Partial Public Class InteropUserControl
 
     Dim ctrl As Control = Nothing
     Private dllAssembly As Reflection.Assembly = Nothing
-    Private dllControlNamespace As Object = String.Empty
+    Private dllControlNamespace As String = String.Empty
 
     Public Delegate Sub RequestEventHandler(ByRef BELMEVELEvent As String, ByRef BELMEVELEventData As String)
 
@@ -229,7 +229,7 @@ Partial Public Class InteropUserControl
 
     End Sub
 
-    'Events comming from BELMEVEL Core
+    'Events coming from BELMEVEL Core
     Private Sub MainHandler(ByRef EventName As String, ByRef XmlString As String)
 
         Try
